@@ -854,6 +854,33 @@ EXIT_FUNC:
         Return CreateSphere(dev, nSlices, r1, r2, r3, 0.0F)
     End Function
 
+    ''' <summary>
+    ''' An ellipsoid with radii r1 along X, r2 along Y and r3 along Z, nSlices around the Y axis. SpanAngle
+    ''' 0 gives the whole body; a positive SpanAngle the part from the +Y pole down through SpanAngle
+    ''' radians, a negative one the same from the -Y pole. The profile is turned by CreateRotator
+    ''' (smooth points, Z = 1), then stretched, so the normals are computed again.
+    ''' </summary>
+    Public Function CreateSphere(ByVal dev As Device, ByVal nSlices As Integer, ByVal r1 As Single, ByVal r2 As Single, ByVal r3 As Single, ByVal SpanAngle As Single) As Direct3D.Mesh
+        Dim dStart As Double = 0, dSpan As Double = Math.Abs(SpanAngle)
+        If SpanAngle = 0 Then
+            dSpan = C_PI
+        ElseIf SpanAngle < 0 Then
+            dStart = C_PI - dSpan
+        End If
+
+        'the profile runs from the top down, in steps of about one slice'
+        Dim i As Integer, nStacks As Integer = Math.Max(1, CInt(nSlices * dSpan / C_PI2))
+        Dim vProfile(nStacks) As Vector3
+        For i = 0 To nStacks
+            vProfile(i) = New Vector3(CType(Math.Sin(dStart + dSpan * i / nStacks), Single), CType(Math.Cos(dStart + dSpan * i / nStacks), Single), 1)
+        Next i
+
+        Dim SphereMesh As Mesh = CreateRotator(dev, nSlices, vProfile)
+        ScaleMesh(SphereMesh, r1, r2, r3)
+        SphereMesh.ComputeNormals()
+        Return SphereMesh
+    End Function
+
 #End Region
 
 #Region " Create Meshes from Array "
@@ -1163,6 +1190,68 @@ EXIT_FUNC:
     End Function
     Public Function CreateCylinder(ByVal dev As Device, ByVal nSlices As Integer, ByVal r1 As Single, ByVal r2 As Single, ByVal h As Single) As Direct3D.Mesh
         Return CreateCylinder(dev, nSlices, r1, r2, h, 1)
+    End Function
+    Public Function CreatePrism(ByVal dev As Device, ByVal nSlices As Integer, ByVal r1 As Single, ByVal r2 As Single, ByVal h As Single, ByVal n As Integer) As Direct3D.Mesh
+        Return CreateRoundColumn(dev, nSlices, r1, r2, h, n, SimpleMeshBuilder.VertexAddConstants.Callwise)
+    End Function
+    Public Function CreateCylinder(ByVal dev As Device, ByVal nSlices As Integer, ByVal r1 As Single, ByVal r2 As Single, ByVal h As Single, ByVal n As Integer) As Direct3D.Mesh
+        Return CreateRoundColumn(dev, nSlices, r1, r2, h, n, SimpleMeshBuilder.VertexAddConstants.None)
+    End Function
+
+    ''' <summary>
+    ''' A column along Y with a circle of radius r1 at the top (y = h / 2) and r2 at the bottom, its side in
+    ''' n bands. A radius of 0 gives an apex, and a cap closes each end whose radius is not 0. Callwise
+    ''' gives every side quad its own vertices (flat faces), None shares them (smooth sides); the caps
+    ''' always get their own vertices.
+    ''' </summary>
+    Private Function CreateRoundColumn(ByVal dev As Device, ByVal nSlices As Integer, ByVal r1 As Single, ByVal r2 As Single, ByVal h As Single, ByVal n As Integer, ByVal Mode As SimpleMeshBuilder.VertexAddConstants) As Direct3D.Mesh
+        Dim i, j, nK, nIndex As Integer
+        Dim r, y As Single
+        Dim cMeshBuilder As New SimpleMeshBuilder
+        cMeshBuilder.VertexDifferentiation = Mode
+
+        'rings from the top (j = 0) to the bottom (j = n)'
+        For j = 0 To n
+            r = r1 + (r2 - r1) * j / n
+            y = h / 2 - h * j / n
+            For i = 0 To nSlices - 1
+                cMeshBuilder.AddVertex(CType(r * Math.Cos(C_PI2 * i / nSlices), Single), y, CType(r * Math.Sin(C_PI2 * i / nSlices), Single))
+            Next i
+        Next j
+
+        'the side quads, wound so that they face outward'
+        For j = 0 To n - 1
+            For i = 0 To nSlices - 1
+                nK = (i + 1) Mod nSlices
+                cMeshBuilder.AddTriangleFan(CType(nSlices * j + i, Short), CType(nSlices * j + nK, Short), _
+                    CType(nSlices * (j + 1) + nK, Short), CType(nSlices * (j + 1) + i, Short))
+            Next i
+        Next j
+
+        'the caps get their own vertices; the top one is reversed so that it faces up'
+        Dim pCap(nSlices - 1) As Short
+        If r1 <> 0 Then
+            nIndex = cMeshBuilder.VertexCount
+            For i = 0 To nSlices - 1
+                cMeshBuilder.AddVertex(CType(r1 * Math.Cos(C_PI2 * i / nSlices), Single), h / 2, CType(r1 * Math.Sin(C_PI2 * i / nSlices), Single))
+                pCap(nSlices - 1 - i) = CType(nIndex + i, Short)
+            Next i
+            cMeshBuilder.AddTriangleFan(pCap)
+        End If
+        If r2 <> 0 Then
+            nIndex = cMeshBuilder.VertexCount
+            For i = 0 To nSlices - 1
+                cMeshBuilder.AddVertex(CType(r2 * Math.Cos(C_PI2 * i / nSlices), Single), -h / 2, CType(r2 * Math.Sin(C_PI2 * i / nSlices), Single))
+                pCap(i) = CType(nIndex + i, Short)
+            Next i
+            cMeshBuilder.AddTriangleFan(pCap)
+        End If
+
+        If dev Is Nothing Then
+            Return cMeshBuilder.GenerateMesh(D3DDevice)
+        Else
+            Return cMeshBuilder.GenerateMesh(dev)
+        End If
     End Function
 
     'builds a column with smoothed (spline) top and bottom faces'
@@ -2017,6 +2106,15 @@ EXIT_FUNC:
         Private mMatrixScaleOrientation As Matrix
         Private mMatrixDescend As Matrix
 
+        'an empty frame with unit scaling, facing +Z with +Y up'
+        Public Sub New()
+            IndexCollection = New Collection
+            ReDim Meshes(-1), Materials(-1), Textures(-1)
+            ReDim TextureAddressesU(-1), TextureAddressesV(-1), TextureAddressesW(-1)
+            vScaling = New Vector3(1, 1, 1)
+            SetOrientation(0, 0, 1, 0, 1, 0)
+        End Sub
+
         Public Function CreateChild(Optional ByVal FrameName As String = "") As SimpleFrame
             Dim NewFrame As New SimpleFrame()
             NewFrame.Name = FrameName
@@ -2026,7 +2124,7 @@ EXIT_FUNC:
             Return NewFrame
         End Function
 
-        Default Public ReadOnly Property Child(ByVal FrameName As String) As SimpleFrame
+        Default Public ReadOnly Property Item(ByVal FrameName As String) As SimpleFrame
             Get
                 Return CType(Frame.Find(Me, FrameName), SimpleFrame)
             End Get
@@ -2036,7 +2134,7 @@ EXIT_FUNC:
         ''' Index is 0-based along the sibling chain. Index equal to the child count returns
         ''' Nothing, and larger values throw once the walk reaches Nothing.
         ''' </summary>
-        Default Public ReadOnly Property Child(ByVal Index As Integer) As SimpleFrame
+        Default Public ReadOnly Property Item(ByVal Index As Integer) As SimpleFrame
             Get
                 Dim ChildFrame As SimpleFrame = CType(FrameFirstChild, SimpleFrame)
                 If Index > 0 Then
