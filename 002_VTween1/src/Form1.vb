@@ -39,6 +39,38 @@ Public Class Form1
         End If
     End Sub
 
+    ' 同じ点数の2つの断面から回転体を作り、その2つの形状を持つメッシュを作成する
+    Private Sub Create3DObject()
+        Dim f_mesh As Mesh, s_mesh As Mesh
+        Dim f_vertex As GraphicsStream, s_vertex As GraphicsStream
+        Dim i As Integer
+
+        ' 断面の点の数と並びが同じなので、2つのメッシュの頂点は同じ順に並ぶ
+        f_mesh = VbD3d9.CreateRotator(VbD3d9.D3DDevice, 24, 0, 4, 0, 1.5!, 3, 1, 2.5!, 0, 1, 1, -3, 1, 0, -4, 0)
+        s_mesh = VbD3d9.CreateRotator(VbD3d9.D3DDevice, 24, 0, 3, 0, 2.5!, 2, 1, 1, 0, 1, 2.5!, -2, 1, 0, -3, 0)
+
+        ' 位置と法線を2組ずつ持つ頂点型（2組目は48バイトの頂点の24バイト目から）
+        Dim dec(4) As VertexElement
+        dec(0) = New VertexElement(0, 0, DeclarationType.Float3, DeclarationMethod.Default, DeclarationUsage.Position, 0)
+        dec(1) = New VertexElement(0, 12, DeclarationType.Float3, DeclarationMethod.Default, DeclarationUsage.Normal, 0)
+        dec(2) = New VertexElement(0, 24, DeclarationType.Float3, DeclarationMethod.Default, DeclarationUsage.Position, 1)
+        dec(3) = New VertexElement(0, 36, DeclarationType.Float3, DeclarationMethod.Default, DeclarationUsage.Normal, 1)
+        dec(4) = VertexElement.VertexDeclarationEnd
+        imMesh = f_mesh.Clone(0, dec, VbD3d9.D3DDevice)
+
+        ' 第2の形状の位置と法線を2組目の頂点データに書き込む
+        f_vertex = imMesh.LockVertexBuffer(LockFlags.None)
+        s_vertex = s_mesh.LockVertexBuffer(LockFlags.None)
+        For i = 0 To imMesh.NumberVertices - 1
+            s_vertex.Seek(s_mesh.NumberBytesPerVertex * i, IO.SeekOrigin.Begin)
+            f_vertex.Seek(imMesh.NumberBytesPerVertex * i + 24, IO.SeekOrigin.Begin)
+            f_vertex.Write(CType(s_vertex.Read(GetType(Vector3)), Vector3))
+            f_vertex.Write(CType(s_vertex.Read(GetType(Vector3)), Vector3))
+        Next
+        s_mesh.UnlockVertexBuffer()
+        imMesh.UnlockVertexBuffer()
+    End Sub
+
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         Dim mRot1 As Matrix
         Dim mRot2 As Matrix

@@ -48,6 +48,56 @@ Public Class Form1
             Microsoft.DirectX.Direct3D.VertexBlend.Tweening
     End Sub
 
+    ''' <summary>
+    ''' The first shape is a sphere; the second pushes every other vertex (in a checkerboard of rings
+    ''' and slices) out to twice the radius, so spikes grow out of the sphere as it tweens.
+    ''' </summary>
+    Private Sub Create3DObject()
+        Const nSlices As Integer = 16
+        Dim f_mesh, s_mesh As Mesh
+        Dim f_vertex, s_vertex As GraphicsStream
+        Dim v As Vector3
+        Dim i As Integer
+
+        '最初の形状は球です。
+        f_mesh = CreateSphere(D3DDevice, nSlices, 2.5)
+
+        '2番目の形状は、頂点を市松模様に選んで外へ押し出したとげとげの形です。
+        s_mesh = f_mesh.Clone(0, f_mesh.VertexFormat, D3DDevice)
+        s_vertex = s_mesh.LockVertexBuffer(LockFlags.None)
+        For i = 0 To s_mesh.NumberVertices - 1
+            If ((i \ nSlices) + i) Mod 2 = 0 Then
+                s_vertex.Seek(s_mesh.NumberBytesPerVertex * i, IO.SeekOrigin.Begin)
+                v = CType(s_vertex.Read(GetType(Vector3)), Vector3)
+                s_vertex.Seek(s_mesh.NumberBytesPerVertex * i, IO.SeekOrigin.Begin)
+                s_vertex.Write(2 * v)
+            End If
+        Next i
+        s_mesh.UnlockVertexBuffer()
+        s_mesh.ComputeNormals()
+
+        '位置と法線を2組ずつ持つ頂点型を作ります。
+        Dim dec(4) As VertexElement
+        dec(0) = New VertexElement(0, 0, DeclarationType.Float3, DeclarationMethod.Default, DeclarationUsage.Position, 0)
+        dec(1) = New VertexElement(0, 12, DeclarationType.Float3, DeclarationMethod.Default, DeclarationUsage.Normal, 0)
+        dec(2) = New VertexElement(0, 24, DeclarationType.Float3, DeclarationMethod.Default, DeclarationUsage.Position, 1)
+        dec(3) = New VertexElement(0, 36, DeclarationType.Float3, DeclarationMethod.Default, DeclarationUsage.Normal, 1)
+        dec(4) = VertexElement.VertexDeclarationEnd
+        imMesh = f_mesh.Clone(0, dec, D3DDevice)
+
+        '2番目の形状の位置と法線を2組目の頂点データに書き込みます。
+        f_vertex = imMesh.LockVertexBuffer(LockFlags.None)
+        s_vertex = s_mesh.LockVertexBuffer(LockFlags.None)
+        For i = 0 To imMesh.NumberVertices - 1
+            s_vertex.Seek(s_mesh.NumberBytesPerVertex * i, IO.SeekOrigin.Begin)
+            f_vertex.Seek(imMesh.NumberBytesPerVertex * i + 24, IO.SeekOrigin.Begin)
+            f_vertex.Write(CType(s_vertex.Read(GetType(Vector3)), Vector3))
+            f_vertex.Write(CType(s_vertex.Read(GetType(Vector3)), Vector3))
+        Next i
+        s_mesh.UnlockVertexBuffer()
+        imMesh.UnlockVertexBuffer()
+    End Sub
+
     Private Sub Timer1_Tick(ByVal sender As System.Object, _
         ByVal e As System.EventArgs) Handles Timer1.Tick
 
