@@ -175,6 +175,57 @@ Public Class Form1
 
 	End Sub
 
+	' ディスクを移す（上げる、横へ運ぶ、下ろすの3区間をアニメーションで描画する）
+	' IN:	iDisk		ディスク番号
+	'		iFrom		移動元の列番号（0..2）
+	'		iTo			移動先の列番号（0..2）
+	Private Sub MoveDisk(ByVal iDisk As Integer, ByVal iFrom As Integer, ByVal iTo As Integer)
+
+		Dim i As Integer
+		Dim j As Integer
+		Dim fmDisk As SimpleFrame = fmRoot("Disk" & iDisk)
+		Dim keys(3) As Microsoft.DirectX.Direct3D.KeyVector3
+		Dim aset As Microsoft.DirectX.Direct3D.KeyframedAnimationSet
+		Dim watch As Diagnostics.Stopwatch
+		Dim t, tLast As Double
+
+		' 移動元から外す
+		RemoveDisk(iFrom)
+
+		' 移動先に積まれている枚数（PutDiskと同じ高さまで下ろす）
+		For i = 0 To nDisk - 1
+			If ddata(iTo, i) > 0 Then j += 1
+		Next i
+
+		' キーフレーム（4キーで1秒）：塔より上へ上げ、移動先の上へ運び、積む高さまで下ろす
+		keys(0).Time = 0 : keys(0).Value = fmDisk.Position
+		keys(1).Time = 1 : keys(1).Value = New Microsoft.DirectX.Vector3(fmDisk.Position.X, 14, 0)
+		keys(2).Time = 2 : keys(2).Value = New Microsoft.DirectX.Vector3((iTo - 1) * 22, 14, 0)
+		keys(3).Time = 3 : keys(3).Value = New Microsoft.DirectX.Vector3((iTo - 1) * 22, CSng(j - 3.5), 0)
+		aset = New Microsoft.DirectX.Direct3D.KeyframedAnimationSet("MoveDisk", 4, _
+			Microsoft.DirectX.Direct3D.PlaybackType.Once, 1, Nothing)
+		aset.RegisterAnimationKeys("Disk" & iDisk, Nothing, Nothing, keys)
+		AnimControl.RegisterAnimationSet(aset)
+		AnimControl.SetTrackAnimationSet(0, aset)
+		AnimControl.SetTrackPosition(0, 0)
+
+		' 経過時間だけ進めては描画する（[ESC]でタイマが止まれば抜ける）
+		watch = Diagnostics.Stopwatch.StartNew()
+		Do
+			t = watch.Elapsed.TotalSeconds
+			AnimControl.AdvanceTime(t - tLast, Nothing)
+			tLast = t
+			RenderObject()
+			Application.DoEvents()
+		Loop While t < aset.Period And Timer1.Enabled
+		AnimControl.UnregisterAnimationSet(aset)
+
+		' 移動先に積み、フレームを自分の位置（Position）で描くように戻す
+		PutDisk(iDisk, iTo)
+		fmDisk.TransformationMatrix = Microsoft.DirectX.Matrix.Zero
+
+	End Sub
+
 	' ディスクを積む
 	' IN:	iDisk		ディスク番号
 	'		iColumn		列番号（0..2）
