@@ -72,7 +72,7 @@ Public Class Form1
         ClearScene()
         D3DDevice.BeginScene()
         fmRoot.Render(D3DDevice, Math.PI * DateAndTime.Timer)
-        ShowMessage("マテリアルのSpecularSharpnessを変更しながら描画|しています。|SpecularSharpness = " & Format(vSharpness, "##.0"))
+        ShowMessage("マテリアルのSpecularSharpnessを変更しながら描画|しています。|SpecularSharpness = " & Strings.Format(vSharpness, "##.0"))
 
         D3DDevice.EndScene()
         PresentScene()

@@ -26,6 +26,7 @@ Public Class Form1
         SetMaterials()
 
         Create3DObject()
+        SaveObject()
 
         Timer1.Enabled = True
 

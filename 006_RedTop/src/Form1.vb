@@ -82,6 +82,7 @@ Public Class Form1
             .SetOrientation(0, 0, 1, 1 / 2, 1, 0)
             .SetRotation(0, 1, 0, 1)
             .ShadowColor = CColor(0.2, 0.2, 0.2, 1)
+            .ShadowEnbale = True
         End With
 
         ' Create a triangle-fan plane.

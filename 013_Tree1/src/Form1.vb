@@ -6,7 +6,7 @@ Public Class Form1
 	Private nFaceMin, nFaceMax, nCylinders As Integer
 
 	Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-		If Not InitD3d(PictureBox1, Microsoft.DirectX.Direct3D.DeviceType.Hardware) Then
+		If InitD3d(PictureBox1, Microsoft.DirectX.Direct3D.DeviceType.Hardware) = 0 Then
 			MsgBox("Direct3Dは使えません。")
 			Exit Sub
 		End If
