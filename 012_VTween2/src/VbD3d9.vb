@@ -2620,7 +2620,7 @@ EXIT_FUNC:
                         VertexIndices.Add(pIndices(nJ))
 
                     Next nI
-                    nFace += (nMaxIndices - 2)
+                    nFace += (nMaxIndices \ 3)
 
                 Case VertexAddConstants.Differentiate   'every index gets its own vertex'
                     Dim nMaxIndices As Short = CType(Indices.Length, Short)
@@ -2631,7 +2631,7 @@ EXIT_FUNC:
                         'VertexList is 1 based, the index is 0 based.'
                         VertexIndices.Add((VertexList.Count - 1))
                     Next nIVertex
-                    nFace += (nMaxIndices - 2)
+                    nFace += (nMaxIndices \ 3)
 
                 Case VertexAddConstants.None    'all vertices are shared'
                     Dim nMaxIndices As Short = CType(Indices.Length, Short)
@@ -2640,7 +2640,7 @@ EXIT_FUNC:
                         ' one to one.
                         VertexIndices.Add(Indices(nIVertex))
                     Next nIVertex
-                    nFace += (nMaxIndices - 2)
+                    nFace += (nMaxIndices \ 3)
 
             End Select
 
