@@ -14,6 +14,8 @@ Friend Module Ui
     ' program started from its own output folder.
     Friend Function Show(Of T As {Form, New})() As T
         Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
+        ' no device yet, as when the program has just started
+        GetType(T).Assembly.GetType(GetType(T).Namespace & ".VbD3d9").GetField("D3DDevice").SetValue(Nothing, Nothing)
         Dim form As New T
         form.Show()
         Application.DoEvents()
@@ -40,18 +42,23 @@ Friend Module Ui
         Return device.LastScenePrimitives
     End Function
 
-    ' the smallest and largest position of the mesh's vertices, at the byte offset given
-    Friend Function Box(ByVal mesh As BaseMesh, Optional ByVal offset As Integer = 0) As Vector3()
+    ' the Vector3 at the byte offset given in vertex n
+    Friend Function VertexVector(ByVal mesh As BaseMesh, ByVal n As Integer, Optional ByVal offset As Integer = 0) As Vector3
         Dim gs As GraphicsStream = mesh.LockVertexBuffer(LockFlags.None)
+        gs.Seek(n * mesh.NumberBytesPerVertex + offset, IO.SeekOrigin.Begin)
+        VertexVector = CType(gs.Read(GetType(Vector3)), Vector3)
+        mesh.UnlockVertexBuffer()
+    End Function
+
+    ' the smallest and largest of the vertices' vectors at the byte offset given
+    Friend Function Box(ByVal mesh As BaseMesh, Optional ByVal offset As Integer = 0) As Vector3()
         Dim result() As Vector3 = Nothing
         For n As Integer = 0 To mesh.NumberVertices - 1
-            gs.Seek(n * mesh.NumberBytesPerVertex + offset, IO.SeekOrigin.Begin)
-            Dim p As Vector3 = CType(gs.Read(GetType(Vector3)), Vector3)
+            Dim p As Vector3 = VertexVector(mesh, n, offset)
             If result Is Nothing Then result = New Vector3() {p, p}
             result(0) = New Vector3(Math.Min(result(0).X, p.X), Math.Min(result(0).Y, p.Y), Math.Min(result(0).Z, p.Z))
             result(1) = New Vector3(Math.Max(result(1).X, p.X), Math.Max(result(1).Y, p.Y), Math.Max(result(1).Z, p.Z))
         Next n
-        mesh.UnlockVertexBuffer()
         Return result
     End Function
 
