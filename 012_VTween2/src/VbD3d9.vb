@@ -861,7 +861,7 @@ EXIT_FUNC:
     ''' (smooth points, Z = 1), then stretched, so the normals are computed again.
     ''' </summary>
     Public Function CreateSphere(ByVal dev As Device, ByVal nSlices As Integer, ByVal r1 As Single, ByVal r2 As Single, ByVal r3 As Single, ByVal SpanAngle As Single) As Direct3D.Mesh
-        Dim dStart As Double = 0, dSpan As Double = Math.Abs(SpanAngle)
+        Dim dStart As Double = 0, dSpan As Double = Math.Min(C_PI, Math.Abs(SpanAngle))
         If SpanAngle = 0 Then
             dSpan = C_PI
         ElseIf SpanAngle < 0 Then
@@ -872,7 +872,8 @@ EXIT_FUNC:
         Dim i As Integer, nStacks As Integer = Math.Max(1, CInt(nSlices * dSpan / C_PI2))
         Dim vProfile(nStacks) As Vector3
         For i = 0 To nStacks
-            vProfile(i) = New Vector3(CType(Math.Sin(dStart + dSpan * i / nStacks), Single), CType(Math.Cos(dStart + dSpan * i / nStacks), Single), 1)
+            ' Abs keeps a pole's rounding from giving X < 0, which CreateRotator takes for a closed profile'
+            vProfile(i) = New Vector3(CType(Math.Abs(Math.Sin(dStart + dSpan * i / nStacks)), Single), CType(Math.Cos(dStart + dSpan * i / nStacks), Single), 1)
         Next i
 
         Dim SphereMesh As Mesh = CreateRotator(dev, nSlices, vProfile)
@@ -2547,6 +2548,7 @@ EXIT_FUNC:
 
         'Sub to clear a mesh'
         Public Sub Clear()
+            nFace = 0
             VertexStock.Clear()
             VertexIndices.Clear()
             VertexList.Clear()
