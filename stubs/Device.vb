@@ -76,23 +76,6 @@ Namespace Microsoft.DirectX.Direct3D
         Public Enabled As Boolean
     End Class
 
-    ' eight lights; Item(i) is the same object each time
-    Public Class LightsCollection
-        Private ReadOnly Members() As Light = Enumerable.Range(0, 8).Select(Function(i) New Light).ToArray()
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As Light
-            Get
-                Return Members(index)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return Members.Length
-            End Get
-        End Property
-    End Class
-
     Public Class RenderStates
         Public Property Lighting As Boolean
         Public Property Ambient As Color
@@ -135,13 +118,19 @@ Namespace Microsoft.DirectX.Direct3D
         Public Property ColorOperation As TextureOperation
     End Class
 
-    ' the states of stages 0 to 7, the same object for a stage each time
-    Public Class StageCollection(Of T As New)
+    ' eight lights or texture stages: Item(i) is the same object each time
+    Public Class StateCollection(Of T As New)
         Private ReadOnly Members() As T = Enumerable.Range(0, 8).Select(Function(i) New T).ToArray()
 
         Default Public ReadOnly Property Item(ByVal index As Integer) As T
             Get
                 Return Members(index)
+            End Get
+        End Property
+
+        Public ReadOnly Property Count() As Integer
+            Get
+                Return Members.Length
             End Get
         End Property
     End Class
@@ -160,9 +149,9 @@ Namespace Microsoft.DirectX.Direct3D
 
         Public ReadOnly Property RenderState As New RenderStates
         Public ReadOnly Property Transform As New Transforms
-        Public ReadOnly Property Lights As New LightsCollection
-        Public ReadOnly Property SamplerState As New StageCollection(Of Sampler)
-        Public ReadOnly Property TextureState As New StageCollection(Of TextureStage)
+        Public ReadOnly Property Lights As New StateCollection(Of Light)
+        Public ReadOnly Property SamplerState As New StateCollection(Of Sampler)
+        Public ReadOnly Property TextureState As New StateCollection(Of TextureStage)
         Public Property Material As Material
         Public Property VertexFormat As VertexFormats
 
