@@ -143,7 +143,7 @@ Namespace Microsoft.DirectX.Direct3D
         Private BackBuffer As Bitmap
         Private StreamData As VertexBuffer
         ' primitives drawn since BeginScene, and in the last finished scene
-        Friend PrimitivesDrawn As Integer
+        Private PrimitivesDrawn As Integer
         Friend LastScenePrimitives As Integer
         Friend Disposed As Boolean
 
