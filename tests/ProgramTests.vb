@@ -179,7 +179,7 @@ Public Class Dice2Test
             ' position, normal and two pairs of coordinates; the front face's normal points at -Z
             Dim mesh As Mesh = CType(Field(form, "imMesh"), Mesh)
             Assert.Equal(40, mesh.NumberBytesPerVertex)
-            Assert.Equal(New Vector3(0, 0, -1), VertexVector(mesh, 0, 12))
+            Assert.Equal(New Vector3(0, 0, -1), Vectors(mesh, 12)(0))
 
             Tick(form.Timer1)
             Assert.Equal(TextureFilter.Linear, device.SamplerState(0).MagFilter)
@@ -201,8 +201,8 @@ Public Class Dice1Test
             ' six faces of four vertices; the normals point out of the faces at -Z and +X
             Dim mesh As Mesh = CType(Field(form, "imMesh"), Mesh)
             Assert.Equal(CustomVertex.PositionNormalTextured.Format, mesh.VertexFormat)
-            Assert.Equal(New Vector3(0, 0, -1), VertexVector(mesh, 0, 12))
-            Assert.Equal(New Vector3(1, 0, 0), VertexVector(mesh, 4, 12))
+            Assert.Equal(New Vector3(0, 0, -1), Vectors(mesh, 12)(0))
+            Assert.Equal(New Vector3(1, 0, 0), Vectors(mesh, 12)(4))
 
             form.CheckBox1.Checked = False
             Tick(form.Timer1)
@@ -256,7 +256,7 @@ Public Class VTween2Test
             Assert.Equal(48, mesh.NumberBytesPerVertex)
             Near(2.5, Box(mesh)(1).Y)
             Near(5, Box(mesh, 24)(1).Y)
-            Near(2.5, VertexVector(mesh, 1, 24).Y)
+            Near(2.5, Vectors(mesh, 24)(1).Y)
 
             Tick(form.Timer1)
             Dim factor As Single = device.RenderState.TweenFactor
@@ -304,7 +304,7 @@ Public Class Cylinder4Test
             Assert.Equal(Color.Red.ToArgb(), vertices(0).Color)
             Assert.Equal(Color.Blue.ToArgb(), vertices(33).Color)
             Assert.Equal(Color.Yellow.ToArgb(), vertices(66).Color)
-            Assert.Equal(New Vector3(0, 0, 1), VertexVector(mesh, 0, 12))
+            Assert.Equal(New Vector3(0, 0, 1), Vectors(mesh, 12)(0))
             Assert.Equal(32 * 4, Drawn(device))
         End Using
     End Sub

@@ -42,24 +42,23 @@ Friend Module Ui
         Return device.LastScenePrimitives
     End Function
 
-    ' the Vector3 at the byte offset given in vertex n
-    Friend Function VertexVector(ByVal mesh As BaseMesh, ByVal n As Integer, Optional ByVal offset As Integer = 0) As Vector3
+    ' the vector at this byte offset of every vertex: 0 positions, 12 normals
+    Friend Function Vectors(ByVal mesh As BaseMesh, Optional ByVal offset As Integer = 0) As Vector3()
         Dim gs As GraphicsStream = mesh.LockVertexBuffer(LockFlags.None)
-        gs.Seek(n * mesh.NumberBytesPerVertex + offset, IO.SeekOrigin.Begin)
-        VertexVector = CType(gs.Read(GetType(Vector3)), Vector3)
+        Dim result(mesh.NumberVertices - 1) As Vector3
+        For n As Integer = 0 To mesh.NumberVertices - 1
+            gs.Seek(n * mesh.NumberBytesPerVertex + offset, IO.SeekOrigin.Begin)
+            result(n) = CType(gs.Read(GetType(Vector3)), Vector3)
+        Next n
         mesh.UnlockVertexBuffer()
+        Return result
     End Function
 
     ' the smallest and largest of the vertices' vectors at the byte offset given
     Friend Function Box(ByVal mesh As BaseMesh, Optional ByVal offset As Integer = 0) As Vector3()
-        Dim result() As Vector3 = Nothing
-        For n As Integer = 0 To mesh.NumberVertices - 1
-            Dim p As Vector3 = VertexVector(mesh, n, offset)
-            If result Is Nothing Then result = New Vector3() {p, p}
-            result(0) = New Vector3(Math.Min(result(0).X, p.X), Math.Min(result(0).Y, p.Y), Math.Min(result(0).Z, p.Z))
-            result(1) = New Vector3(Math.Max(result(1).X, p.X), Math.Max(result(1).Y, p.Y), Math.Max(result(1).Z, p.Z))
-        Next n
-        Return result
+        Dim all() As Vector3 = Vectors(mesh, offset)
+        Return {New Vector3(all.Min(Function(p) p.X), all.Min(Function(p) p.Y), all.Min(Function(p) p.Z)),
+            New Vector3(all.Max(Function(p) p.X), all.Max(Function(p) p.Y), all.Max(Function(p) p.Z))}
     End Function
 
     ' the children of a frame, in order

@@ -46,18 +46,6 @@ Public Class VbD3d9Test
         Next k
     End Sub
 
-    ' the vector at this byte offset of every vertex: 0 positions, 12 normals
-    Private Shared Function Vectors(m As BaseMesh, Optional offset As Integer = 0) As Vector3()
-        Dim gs As GraphicsStream = m.LockVertexBuffer(LockFlags.None)
-        Dim result(m.NumberVertices - 1) As Vector3
-        For n As Integer = 0 To m.NumberVertices - 1
-            gs.Seek(n * m.NumberBytesPerVertex + offset, IO.SeekOrigin.Begin)
-            result(n) = CType(gs.Read(GetType(Vector3)), Vector3)
-        Next n
-        m.UnlockVertexBuffer()
-        Return result
-    End Function
-
     ' the index buffer, three indices a face
     Private Shared Function Indices(m As BaseMesh) As Integer()
         Dim gs As GraphicsStream = m.LockIndexBuffer(LockFlags.None)
