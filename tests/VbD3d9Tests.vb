@@ -158,6 +158,9 @@ Public Class VbD3d9Test
         Dim t As CustomVertex.PositionNormalTextured
         SetPositionNormalTexture(t, 1, 2, 3, 0, 0, -1, 0.25F, 0.75F)
         Assert.Equal({1.0F, 2, 3, 0, 0, -1, 0.25F, 0.75F}, {t.X, t.Y, t.Z, t.Nx, t.Ny, t.Nz, t.Tu, t.Tv})
+        Dim p As Vector3
+        SetVector(p, 1, 2, 3)
+        Assert.Equal(V(1, 2, 3), p)
         Dim target(5) As Short
         SetIndexData(target, 2, 7, 8, 9)
         Assert.Equal(New Short() {0, 0, 7, 8, 9, 0}, target)
@@ -299,8 +302,8 @@ Public Class VbD3d9Test
     <Fact>
     Public Sub SplinesAndFindInterpolationIndex()
         Dim y() As Single = {1, 3, 2, 5, 4}
-        Dim s() As Single = Spline(y, 10)
-        Assert.Equal(10, s.Length)
+        Dim s() As Single = Spline(y, 9)
+        Assert.Equal(9, s.Length)
         For k As Integer = 0 To 4
             Near(y(k), s(2 * k))
         Next k
@@ -358,15 +361,15 @@ Public Class VbD3d9Test
         Assert.Equal(Color.Navy, Dev.RenderState.Ambient)
         Same(Matrix.Translation(V(1, 2, 3)), Dev.Transform.World)
 
-        ' a disabled frame skips itself, its later siblings and its children
+        ' a disabled frame skips itself and its children, but not its later siblings
         Dim before As SimpleFrame = root.CreateChild(), off As SimpleFrame = root.CreateChild()
         For Each f As SimpleFrame In {before, off, root.CreateChild(), off.CreateChild()}
             f.AddMesh(cube)
         Next f
         root.ShadowEnbale = False
         off.Disabled = True
-        Assert.Equal(faces + cube.NumberFaces, Rendered(root))
-        Assert.Equal(faces + cube.NumberFaces, Rendered(root, True))
+        Assert.Equal(faces + 2 * cube.NumberFaces, Rendered(root))
+        Assert.Equal(faces + 2 * cube.NumberFaces, Rendered(root, True))
     End Sub
 
     <Fact>
@@ -430,11 +433,11 @@ Public Class VbD3d9Test
     <Fact>
     Public Sub SplineRules()
         ' the natural spline through (0, 0), (1, 1), (2, 0) is -t^3 / 2 + 3t / 2 on [0, 1], mirrored
-        ' on [1, 2] and continued past the last node; straight data stays straight
-        Dim s() As Single = Spline({0, 1, 0}, 6), line() As Single = Spline({0, 2, 4, 6}, 8)
-        Dim natural() As Double = {0, 0.6875, 1, 0.6875, 0, -0.6875}
-        For k As Integer = 0 To 7
-            If k < 6 Then Near(natural(k), s(k))
+        ' on [1, 2]; the samples run from the first node to the last; straight data stays straight
+        Dim s() As Single = Spline({0, 1, 0}, 5), line() As Single = Spline({0, 2, 4, 6}, 7)
+        Dim natural() As Double = {0, 0.6875, 1, 0.6875, 0}
+        For k As Integer = 0 To 6
+            If k < 5 Then Near(natural(k), s(k))
             Near(k, line(k))
         Next k
         ' the closed spline runs by chord length: the square's corners fall on every second

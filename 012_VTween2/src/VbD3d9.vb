@@ -746,7 +746,7 @@ EXIT_FUNC:
     End Function
 
     Public Sub SetVector( _
-        ByVal v As Vector3, _
+        ByRef v As Vector3, _
         ByVal X As Single, _
         ByVal Y As Single, _
         ByVal Z As Single)
@@ -1892,9 +1892,9 @@ EXIT_FUNC:
 
         ReDim result(n - 1)
         For i = 0 To n - 1
-            ' "/" is floating division here. Example: 4 points and n = 8 sample t = 0, 0.5, ...,
-            ' 3.5, so the last sample lies past X(3) = 3.
-            result(i) = SplInt(X, Y, Z, nCount, (nCount * i) / n)
+            ' "/" is floating division here. Example: 4 points and n = 7 sample t = 0, 0.5, ...,
+            ' 3, so the first and the last sample lie on X(0) = 0 and X(3) = 3 (n = 1 gives t = 0).
+            result(i) = SplInt(X, Y, Z, nCount, ((nCount - 1) * i) / Math.Max(n - 1, 1))
         Next i
 
         Return result
@@ -2345,9 +2345,9 @@ EXIT_FUNC:
 
         'renders the meshes of this frame, then its siblings and children
         Public Sub Render(ByVal dev As Device, Optional ByVal Tick As Single = 0.0F)
-            ' Returns before the sibling and child calls at the end, so the siblings after a
-            ' disabled frame and all of its children are skipped too.
+            ' A disabled frame and all of its children are skipped, but its siblings are drawn.
             If Disabled Then
+                If Not FrameSibling Is Nothing Then CType(FrameSibling, SimpleFrame).Render(dev, Tick)
                 Exit Sub
             End If
 
@@ -2414,6 +2414,7 @@ EXIT_FUNC:
         'renders the meshes with a shadow on the given plane, cast by the given light
         Public Sub Render(ByVal dev As Device, ByVal ShadowPlane As Plane, ByVal LightIndex As Integer, Optional ByVal Tick As Single = 0.0F)
             If Disabled Then
+                If Not FrameSibling Is Nothing Then CType(FrameSibling, SimpleFrame).Render(dev, ShadowPlane, LightIndex, Tick)
                 Exit Sub
             End If
 
