@@ -280,6 +280,19 @@ Public Class Tree1Test
             Near(-Box(tree)(0).Z, Box(tree)(1).Z, 0.001)
             Assert.Equal(1093, CInt(Field(form, "nCylinders")))
 
+            ' a second click builds the tree again; while it is built no tick runs and Button1
+            ' takes no click
+            Dim ticking As Boolean = True
+            form.BeginInvoke(New Action(Sub()
+                                            ticking = form.Timer1.Enabled
+                                            form.Button1.PerformClick()
+                                        End Sub))
+            Click(form.Button1)
+            Assert.False(ticking)
+            Assert.Equal(1093, CInt(Field(form, "nCylinders")))
+            Assert.True(form.Button1.Enabled)
+            tree = CType(Field(form, "imPMesh"), ProgressiveMesh)
+
             form.HScrollBar1.Value = 5
             Tick(form.Timer1)
             Assert.Equal(1093 * 12, tree.NumberFaces)

@@ -47,6 +47,10 @@ Public Class Form1
 
 	Private Sub Create3DObject()
 		' 3Dオブジェクトの作成を行います。
+		' Branch lets events through, so no tick draws and no click starts another build until the
+		' tree is done; Button1_Click starts Timer1 again.
+		Timer1.Enabled = False
+		Button1.Enabled = False
 		Form2.StartPosition = FormStartPosition.Manual
 		With Form2
 			.Location = New Point(Me.Left + (Me.Width - .Width) / 2, Me.Top + (Me.Height - .Height) / 2)
@@ -71,6 +75,7 @@ Public Class Form1
 		nFaceMin = imPMesh.MinFaces
 		nFaceMax = imPMesh.MaxFaces
 		Form2.Close()
+		Button1.Enabled = True
 	End Sub
 
 	Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
