@@ -39,6 +39,9 @@ Public Class Form1
         Dim mshCrown3 As Microsoft.DirectX.Direct3D.Mesh
         Dim mshGround As Microsoft.DirectX.Direct3D.Mesh
 
+        ' A second click builds the woods again on a new root, not beside the first ones.
+        fmRoot = New VbD3d9.SimpleFrame
+
         With New VbD3d9.SimpleMeshBuilder
             ' 地面を作ります。
             Call .AddVertex(-5, -5, -5)

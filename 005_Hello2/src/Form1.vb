@@ -71,7 +71,7 @@ Public Class Form1
 
                 ' On a unit sphere the position is also the normal. v runs from -0.2 to 1.2, and
                 ' the clamp set in SetMaterials repeats the edge texels near the poles.
-                SetPositionNormalTexture(xverts(VCtr), X, Y, Z, X, Y, Z, i / 35, -0.2 + 1.4 * j / 17)
+                SetPositionNormalTexture(xverts(VCtr), X, Y, Z, X, Y, Z, i / 36, -0.2 + 1.4 * j / 17)
 
                 ' The first ring and the first vertex of each ring have no earlier neighbour, so
                 ' quads start at i = 1, j = 1. Each quad joins this vertex, the one before it, and

@@ -57,6 +57,8 @@ Public Class Form1
         ptsLathe(6) = New Vector3(0, 0, 0)
         Dim meshLathe As Mesh = CreateRotator(D3DDevice, 32, ptsLathe)
 
+        ' A second click builds the top again on a new root, not beside the first one.
+        fmRoot = New VbD3d9.SimpleFrame
         ' Create the cone.
         Dim fmCone As SimpleFrame = fmRoot.CreateChild("")
         With fmCone

@@ -52,6 +52,8 @@ Public Class Form1
     Private Sub Create3DObject()
         ' ルート フレームに太陽を用意します。
         Dim sun As Mesh
+        ' A second click builds the system again on a new root, not beside the first one.
+        fmRoot = New SimpleFrame
         sun = Mesh.Sphere(D3DDevice, 2, 24, 12)
         fmRoot.AddMesh(sun, Color.Yellow, "")
 
