@@ -37,6 +37,8 @@ Public Class Form1
         Dim shape As Mesh
         shape = CreateFlatRotator(D3DDevice, 12, polyline)
 
+        ' A second click builds the jewel again on a new root, not beside the first one.
+        fmRoot = New SimpleFrame
         With fmRoot
             Dim index As Integer = .AddMesh(shape, "jewel")
             .Materials(index).Diffuse = CColor(0.0, 0.4, 1.0, 1.0)

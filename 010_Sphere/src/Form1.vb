@@ -47,6 +47,8 @@ Public Class Form1
     '3Dオブジェクトを作成する
     Private Sub Create3DObject()
         
+        ' A second click builds the spheres again on a new root, not beside the first ones.
+        fmRoot = New SimpleFrame
         '左側の球体を作成
         With fmRoot.CreateChild("")
             .AddMesh _

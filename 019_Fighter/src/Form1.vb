@@ -45,6 +45,8 @@ Public Class Form1
         '戦闘機全体を含むSimpleFrameオブジェクトを作る
         '「名前」をつけると、完成後に操作するときに
         '名前を指定して操作できる
+        ' A second click builds the fighter again on a new root, not beside the first one.
+        fmRoot = New SimpleFrame
         Dim m_3D As SimpleFrame = fmRoot.CreateChild("fighter")
         Dim k As Integer
         Dim i As Integer

@@ -91,6 +91,8 @@ Public Class Form1
         Form2.Close()
 
         'メッシュをフレームにセット
+        ' A second click builds the plot again on a new root, not beside the first one.
+        fmRoot = New VbD3d9.SimpleFrame
         With fmRoot
             ' Only the frame 19 mesh is kept; the other frames exist solely as byte copies in pd.
             .AddMesh(mPlot, "")
