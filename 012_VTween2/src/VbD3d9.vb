@@ -173,7 +173,7 @@ Partial Module VbD3d9
     Public Sub SetProjection(ByVal AspectRatio As Single, Optional ByVal FovInDegrees As Single = 45, _
         Optional ByVal zNear As Single = 1, Optional ByVal zFar As Single = 1000)
         ' Degrees to radians: the default 45 gives about 0.785. AspectRatio is width / height.
-        D3DDevice.Transform.Projection = Matrix.PerspectiveFovLH(FovInDegrees * C_PI / 180, AspectRatio, zNear, zFar)
+        D3DDevice.Transform.Projection = Matrix.PerspectiveFovLH(FovInDegrees * C_DEG, AspectRatio, zNear, zFar)
     End Sub
 
 #End Region
@@ -418,8 +418,8 @@ Partial Module VbD3d9
 
         ' Adjacency needs three entries per face. Epsilon 0 treats vertices as the same only when
         ' they coincide exactly.
-        Dim pAdjacency(CType(((3 * CType(TargetMesh, BaseMesh).NumberFaces) - 1), Integer)) As Integer
-        CType(TargetMesh, BaseMesh).GenerateAdjacency(0.0F, pAdjacency)
+        Dim pAdjacency(3 * TargetMesh.NumberFaces - 1) As Integer
+        TargetMesh.GenerateAdjacency(0.0F, pAdjacency)
 
         ' Sorting by attribute builds the attribute table that DrawSubset relies on.
         TargetMesh.OptimizeInPlace(MeshFlags.OptimizeAttributeSort, pAdjacency)
@@ -428,7 +428,7 @@ Partial Module VbD3d9
     Public Function CombineMesh(ByVal SrcMesh1 As Mesh, ByVal SrcMesh2 As Mesh) As Mesh
         ' Vertex bytes are concatenated as they are, so both meshes must have the same vertex
         ' format; otherwise Nothing is returned.
-        If CType(SrcMesh1, BaseMesh).VertexFormat <> CType(SrcMesh2, BaseMesh).VertexFormat Then
+        If SrcMesh1.VertexFormat <> SrcMesh2.VertexFormat Then
             Return Nothing
         End If
 
@@ -441,24 +441,24 @@ Partial Module VbD3d9
         Dim adwAttributeTable(), adwAttributeTable1(), adwAttributeTable2() As Integer
 
         'count the faces and vertices'
-        nOldFaceCount = CType(SrcMesh1, BaseMesh).NumberFaces
-        nOldVertsCount1 = CType(SrcMesh1, BaseMesh).NumberVertices
-        nNewFaceCount = CType(SrcMesh2, BaseMesh).NumberFaces
-        nOldVertsCount2 = CType(SrcMesh2, BaseMesh).NumberVertices
+        nOldFaceCount = SrcMesh1.NumberFaces
+        nOldVertsCount1 = SrcMesh1.NumberVertices
+        nNewFaceCount = SrcMesh2.NumberFaces
+        nOldVertsCount2 = SrcMesh2.NumberVertices
 
         'create the new mesh'
         Dim pNewMesh As Mesh = New Mesh(nOldFaceCount + nNewFaceCount, _
         nOldVertsCount1 + nOldVertsCount2, _
-        CType(0, MeshFlags), CType(SrcMesh1, BaseMesh).VertexFormat, _
+        CType(0, MeshFlags), SrcMesh1.VertexFormat, _
         D3DDevice)
 
         'combine the vertex buffer'
         gsVertices = pNewMesh.LockVertexBuffer(LockFlags.None)
 
 
-        gsVertices1 = CType(SrcMesh1, BaseMesh).LockVertexBuffer(LockFlags.None)
+        gsVertices1 = SrcMesh1.LockVertexBuffer(LockFlags.None)
 
-        gsVertices2 = CType(SrcMesh2, BaseMesh).LockVertexBuffer(LockFlags.None)
+        gsVertices2 = SrcMesh2.LockVertexBuffer(LockFlags.None)
 
         'copy and concatenate the vertex data'
         data1 = gsVertices1.Read(GetType(Byte), CType(gsVertices1.Length, Int32))
@@ -468,13 +468,13 @@ Partial Module VbD3d9
 
         'unlock'
         pNewMesh.UnlockVertexBuffer()
-        CType(SrcMesh1, BaseMesh).UnlockVertexBuffer()
-        CType(SrcMesh2, BaseMesh).UnlockVertexBuffer()
+        SrcMesh1.UnlockVertexBuffer()
+        SrcMesh2.UnlockVertexBuffer()
 
         'combine the index buffer'
         gsVertices = pNewMesh.LockIndexBuffer(LockFlags.None)
-        gsVertices1 = CType(SrcMesh1, BaseMesh).LockIndexBuffer(LockFlags.None)
-        gsVertices2 = CType(SrcMesh2, BaseMesh).LockIndexBuffer(LockFlags.None)
+        gsVertices1 = SrcMesh1.LockIndexBuffer(LockFlags.None)
+        gsVertices2 = SrcMesh2.LockIndexBuffer(LockFlags.None)
 
         'copy the first mesh data'
         For nNewIndex = 1 To gsVertices1.Length / 2   'divided by 2 because short occupies 2 bytes'
@@ -497,8 +497,8 @@ Partial Module VbD3d9
 
         'unlock'
         pNewMesh.UnlockIndexBuffer()
-        CType(SrcMesh1, BaseMesh).UnlockIndexBuffer()
-        CType(SrcMesh2, BaseMesh).UnlockIndexBuffer()
+        SrcMesh1.UnlockIndexBuffer()
+        SrcMesh2.UnlockIndexBuffer()
 
         'Update the attribute table'
         'lock'
@@ -706,11 +706,11 @@ EXIT_FUNC:
     End Sub
 
     Public Sub TessellateMesh(ByRef TargetMesh As BaseMesh, ByVal nSegments As Integer)
-        Dim pAdjacency(CType(((TargetMesh.NumberFaces * 3) - 1), Integer)) As Integer
+        Dim pAdjacency(TargetMesh.NumberFaces * 3 - 1) As Integer
         TargetMesh.GenerateAdjacency(0.0F, pAdjacency)
         ' The mesh passed in is replaced by the tessellated one; this method does not dispose the
         ' old one. nSegments is the segment count per edge.
-        TargetMesh = Direct3D.Mesh.TessellateNPatches(CType(TargetMesh, Mesh), pAdjacency, CType(nSegments, Single), True)
+        TargetMesh = Direct3D.Mesh.TessellateNPatches(CType(TargetMesh, Mesh), pAdjacency, nSegments, True)
     End Sub
 
     Public Function CColor( _
@@ -843,11 +843,11 @@ EXIT_FUNC:
     End Function
 
     Public Function CreateSphere(ByVal dev As Device, ByVal nSlices As Integer, ByVal r As Single) As Direct3D.Mesh
-        Return CType(CreateSphere(dev, nSlices, r, r, r, 0.0F), Direct3D.Mesh)
+        Return CreateSphere(dev, nSlices, r, r, r, 0.0F)
     End Function
 
     Public Function CreateSphere(ByVal dev As Device, ByVal nSlices As Integer, ByVal r As Single, ByVal SpanAngle As Single) As Direct3D.Mesh
-        Return CType(CreateSphere(dev, nSlices, r, r, r, SpanAngle), Direct3D.Mesh)
+        Return CreateSphere(dev, nSlices, r, r, r, SpanAngle)
     End Function
 
     Public Function CreateSphere(ByVal dev As Device, ByVal nSlices As Integer, ByVal r1 As Single, ByVal r2 As Single, ByVal r3 As Single) As Object
@@ -989,11 +989,11 @@ EXIT_FUNC:
 
 
         'Create the needed arrays'
-        Dim pFlatRotatorVertices2(CType(((nVertexCount * nSlices * 2) - 1), Integer)) As CustomVertex.PositionNormal
+        Dim pFlatRotatorVertices2(nVertexCount * nSlices * 2 - 1) As CustomVertex.PositionNormal
         ' There are (nVertexCount - 1) + bNoBottomPole bars, each slice of a bar being two
         ' triangles. Example: 3 open profile points and nSlices = 8 give 2 * 8 * 6 = 96 indices
         ' and 48 vertices. Indices are Short, so nVertexCount * nSlices * 2 must stay below 32768.
-        Dim pIndices(CType((((nVertexCount - 1) + bNoBottomPole) * nSlices * 6) - 1, Integer)) As Short
+        Dim pIndices(((nVertexCount - 1) + bNoBottomPole) * nSlices * 6 - 1) As Short
 
         'compute and write in the vertices position, each vertex twice'
         Dim nIndex1, nIndex2, nIndex3 As Integer
@@ -1052,11 +1052,11 @@ EXIT_FUNC:
         End If
 
         'set the vertex and index data'
-        CType(FlatRotatorMesh, BaseMesh).SetVertexBufferData(pFlatRotatorVertices2, LockFlags.None)
-        CType(FlatRotatorMesh, BaseMesh).SetIndexBufferData(pIndices, LockFlags.None)
+        FlatRotatorMesh.SetVertexBufferData(pFlatRotatorVertices2, LockFlags.None)
+        FlatRotatorMesh.SetIndexBufferData(pIndices, LockFlags.None)
 
         ''compute the normal for the mesh'
-        CType(FlatRotatorMesh, BaseMesh).ComputeNormals()
+        FlatRotatorMesh.ComputeNormals()
 
         Return FlatRotatorMesh
 
@@ -1122,9 +1122,9 @@ EXIT_FUNC:
 
 
         'Create the needed arrays'
-        Dim pFlatRotatorVertices(CType(((nVertexCount * nSlices) - 1), Integer)) As CustomVertex.PositionNormal
+        Dim pFlatRotatorVertices(nVertexCount * nSlices - 1) As CustomVertex.PositionNormal
         ' Indices are Short, so nVertexCount * nSlices must stay below 32768.
-        Dim pIndices(CType((((nVertexCount - 1) + bNoBottomPole) * nSlices * 6) - 1, Integer)) As Short
+        Dim pIndices(((nVertexCount - 1) + bNoBottomPole) * nSlices * 6 - 1) As Short
 
         'compute and write in the vertices position'
         Dim X, Y As Single, nIndex1, nIndex3 As Integer
@@ -1176,11 +1176,11 @@ EXIT_FUNC:
         End If
 
         'set the vertex and index data'
-        CType(RotatorMesh, BaseMesh).SetVertexBufferData(pFlatRotatorVertices, LockFlags.None)
-        CType(RotatorMesh, BaseMesh).SetIndexBufferData(pIndices, LockFlags.None)
+        RotatorMesh.SetVertexBufferData(pFlatRotatorVertices, LockFlags.None)
+        RotatorMesh.SetIndexBufferData(pIndices, LockFlags.None)
 
         ''compute the normal for the mesh'
-        CType(RotatorMesh, BaseMesh).ComputeNormals()
+        RotatorMesh.ComputeNormals()
 
         Return RotatorMesh
     End Function
@@ -2252,8 +2252,7 @@ EXIT_FUNC:
 
         Public Function GetIndex(ByVal Key As String) As Integer
             ' An unknown key makes the Collection throw.
-            Dim nIndex As Integer = CInt(IndexCollection(Key))
-            Return nIndex
+            Return CInt(IndexCollection(Key))
         End Function
 
         Public Function AddMesh(ByVal Mesh As Mesh, Optional ByVal Key As String = "") As Integer
@@ -2574,12 +2573,11 @@ EXIT_FUNC:
         Default Public Property Vertex(ByVal Index As Short) As Vector3
             Get
                 'the collection is 1 based'
-                Dim v As Vector3 = CType(VertexStock.Item(Index + 1), Vector3)
-                Return v
+                Return CType(VertexStock.Item(Index + 1), Vector3)
             End Get
             Set(ByVal Value As Vector3)
                 'insert the new vertex before the old one'
-                VertexStock.Add(Value, , CType((Index + 1), Object))
+                VertexStock.Add(Value, , Index + 1)
 
                 'remove the old vertex at the specified index'
                 VertexStock.Remove((Index + 2))
@@ -2600,7 +2598,7 @@ EXIT_FUNC:
                 Case VertexAddConstants.Callwise     'a vertex is shared within one call only'
                     ' pIndices maps positions within this call to mesh vertex indices. The same
                     ' stock vertex in a later call gets a new copy.
-                    Dim pIndices(CType(((CType(Indices.Length, Short)) - 1), Short)) As Short 'new index of each vertex of this call'
+                    Dim pIndices(Indices.Length - 1) As Short 'new index of each vertex of this call'
                     Dim nMaxIndices As Short = CType(Indices.Length, Short)
 
                     For nI = 0 To CType((nMaxIndices - 1), Short)
@@ -2658,7 +2656,7 @@ EXIT_FUNC:
             ' n indices become n - 2 triangles sharing Indices(0), so 0, 1, 2, 3 gives (0, 1, 2)
             ' and (0, 2, 3). At least three indices are needed, and the split is correct only for
             ' a convex outline.
-            Dim pIndices(CType((3 * (nMaxVertexCount - 2) - 1), Short)) As Short
+            Dim pIndices(3 * (nMaxVertexCount - 2) - 1) As Short
             Dim j As Short
 
             For nI = 1 To (nMaxVertexCount - 2)
@@ -2678,7 +2676,7 @@ EXIT_FUNC:
             Dim nMaxVertexCount As Short = CType(Indices.Length, Short)
 
             'convert the triangle strip to triangle list data'
-            Dim pIndices(CType((3 * (nMaxVertexCount - 2) - 1), Short)) As Short
+            Dim pIndices(3 * (nMaxVertexCount - 2) - 1) As Short
 
             For nI = 0 To (nMaxVertexCount - 3)
                 ' Every second triangle is reversed to keep one winding: 0, 1, 2, 3 gives (0, 1,
@@ -2724,7 +2722,7 @@ EXIT_FUNC:
                 m = New Mesh(nFace, VertexList.Count, CType(0, MeshFlags), VertexFormats.Normal Or VertexFormats.Position, dev)
             End If
             '24 bytes per vertex: position (3 * 4 bytes) and normal (3 * 4 bytes)'
-            nVertexSize = 24
+            nVertexSize = CustomVertex.PositionNormal.StrideSize
 
             'Create the vertex array'
             gs = m.LockVertexBuffer(LockFlags.None)
