@@ -131,7 +131,7 @@ Public Class RedTopTest
             Dim device As Device = RedTop.VbD3d9.D3DDevice
             Dim root As RedTop.VbD3d9.SimpleFrame = CType(Field(form, "fmRoot"), RedTop.VbD3d9.SimpleFrame)
             Dim cone As RedTop.VbD3d9.SimpleFrame = root(0)
-            Assert.True(cone.ShadowEnbale)
+            Assert.True(cone.ShadowEnable)
             Assert.IsType(Of Texture)(device.GetTexture(0))
             ' the floor once, the two lathes of the top twice: shadow, then the top itself
             Assert.Equal(root.Meshes(0).NumberFaces + 2 * cone.Meshes.Sum(Function(m) m.NumberFaces), Drawn(device))

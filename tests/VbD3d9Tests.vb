@@ -354,7 +354,7 @@ Public Class VbD3d9Test
         Dev.Lights(1).Enabled = False
         SetAmbientLight(Color.Navy)
         Assert.Equal(faces, Rendered(root, True))
-        root.ShadowEnbale = True
+        root.ShadowEnable = True
         root.ShadowColor = Color.DimGray
         Assert.Equal(2 * faces, Rendered(root, True))
         Assert.True(Dev.Lights(0).Enabled) : Assert.False(Dev.Lights(1).Enabled)
@@ -366,7 +366,7 @@ Public Class VbD3d9Test
         For Each f As SimpleFrame In {before, off, root.CreateChild(), off.CreateChild()}
             f.AddMesh(cube)
         Next f
-        root.ShadowEnbale = False
+        root.ShadowEnable = False
         off.Disabled = True
         Assert.Equal(faces + 2 * cube.NumberFaces, Rendered(root))
         Assert.Equal(faces + 2 * cube.NumberFaces, Rendered(root, True))

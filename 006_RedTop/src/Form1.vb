@@ -84,7 +84,7 @@ Public Class Form1
             .SetOrientation(0, 0, 1, 1 / 2, 1, 0)
             .SetRotation(0, 1, 0, 1)
             .ShadowColor = CColor(0.2, 0.2, 0.2, 1)
-            .ShadowEnbale = True
+            .ShadowEnable = True
         End With
 
         ' Create a triangle-fan plane.
@@ -132,7 +132,7 @@ Public Class Form1
 
         meshQuad.UnlockVertexBuffer()
         fmRoot.AddMesh(meshQuad, System.Drawing.Color.White, "")
-        fmRoot.ShadowEnbale = False
+        fmRoot.ShadowEnable = False
 
         ' 平面オブジェクトを生成
         sdPlane = Plane.FromPointNormal(

@@ -432,8 +432,8 @@ Partial Module VbD3d9
             Return Nothing
         End If
 
-        Dim nOldFaceCount As Integer, nOldVertsCount1 As Integer
-        Dim nNewFaceCount As Integer, nOldVertsCount2 As Integer
+        Dim nFaceCount1 As Integer, nVertexCount1 As Integer
+        Dim nFaceCount2 As Integer, nVertexCount2 As Integer
         Dim nNewIndex As Integer
         Dim dwThisIndex As Short
         Dim gsVertices, gsVertices1, gsVertices2 As GraphicsStream
@@ -441,14 +441,14 @@ Partial Module VbD3d9
         Dim adwAttributeTable(), adwAttributeTable1(), adwAttributeTable2() As Integer
 
         'count the faces and vertices'
-        nOldFaceCount = SrcMesh1.NumberFaces
-        nOldVertsCount1 = SrcMesh1.NumberVertices
-        nNewFaceCount = SrcMesh2.NumberFaces
-        nOldVertsCount2 = SrcMesh2.NumberVertices
+        nFaceCount1 = SrcMesh1.NumberFaces
+        nVertexCount1 = SrcMesh1.NumberVertices
+        nFaceCount2 = SrcMesh2.NumberFaces
+        nVertexCount2 = SrcMesh2.NumberVertices
 
         'create the new mesh'
-        Dim pNewMesh As Mesh = New Mesh(nOldFaceCount + nNewFaceCount, _
-        nOldVertsCount1 + nOldVertsCount2, _
+        Dim pNewMesh As Mesh = New Mesh(nFaceCount1 + nFaceCount2, _
+        nVertexCount1 + nVertexCount2, _
         CType(0, MeshFlags), SrcMesh1.VertexFormat, _
         D3DDevice)
 
@@ -489,7 +489,7 @@ Partial Module VbD3d9
             dwThisIndex = CType(gsVertices2.Read(GetType(Short)), Short)
             ' Second-mesh indices are shifted past the first mesh's vertices: with 100 vertices in
             ' SrcMesh1, index 5 becomes 105. The sum must fit in a Short.
-            dwThisIndex = CType((dwThisIndex + nOldVertsCount1), Short)
+            dwThisIndex = CType((dwThisIndex + nVertexCount1), Short)
 
             'copy the data'
             gsVertices.Write(dwThisIndex)
@@ -762,7 +762,7 @@ EXIT_FUNC:
 
     Public Function CreateDoughnut(ByVal dev As Device, ByVal nSlices As Integer, ByVal nStacks As Integer, ByVal RingRadius As Single, ByVal SmallRadius As Single) As Direct3D.Mesh
         Dim i As Integer, j As Integer
-        Dim triIndex As Integer, quadIndex As Integer
+        Dim nNextSlice As Integer, nNextStack As Integer
         Dim cMeshBuilder As New SimpleMeshBuilder
         'Create all the vertices
         Dim cosPhi As Single, sinPhi As Single
@@ -789,14 +789,14 @@ EXIT_FUNC:
             ' The Mod closes both seams onto the first slice and the first stack, so no duplicate
             ' vertices are made. Example: nSlices = 4 and nStacks = 3 give 12 vertices and 12
             ' quads (24 triangles). nSlices * nStacks must stay below 32768.
-            triIndex = (i + 1) Mod nSlices
+            nNextSlice = (i + 1) Mod nSlices
             For j = 0 To nStacks - 1
-                quadIndex = (j + 1) Mod nStacks
+                nNextStack = (j + 1) Mod nStacks
                 cMeshBuilder.AddTriangleFan( _
                     CType((nStacks * i + j), Short), _
-                    CType((nStacks * i + quadIndex), Short), _
-                    CType((nStacks * triIndex + quadIndex), Short), _
-                    CType((nStacks * triIndex + j), Short))
+                    CType((nStacks * i + nNextStack), Short), _
+                    CType((nStacks * nNextSlice + nNextStack), Short), _
+                    CType((nStacks * nNextSlice + j), Short))
             Next j
         Next i
 
@@ -989,27 +989,27 @@ EXIT_FUNC:
 
 
         'Create the needed arrays'
-        Dim pFlatRotatorVertices2(nVertexCount * nSlices * 2 - 1) As CustomVertex.PositionNormal
+        Dim pFlatRotatorVertices(nVertexCount * nSlices * 2 - 1) As CustomVertex.PositionNormal
         ' There are (nVertexCount - 1) + bNoBottomPole bars, each slice of a bar being two
         ' triangles. Example: 3 open profile points and nSlices = 8 give 2 * 8 * 6 = 96 indices
         ' and 48 vertices. Indices are Short, so nVertexCount * nSlices * 2 must stay below 32768.
         Dim pIndices(((nVertexCount - 1) + bNoBottomPole) * nSlices * 6 - 1) As Short
 
         'compute and write in the vertices position, each vertex twice'
-        Dim nIndex1, nIndex2, nIndex3 As Integer
+        Dim nVertexPos, nNextSlice, nIndexPos As Integer
         Dim r, y As Single
         For k = 0 To (nVertexCount - 1)
 
             r = pVertices(k).X
             y = pVertices(k).Y
             For nIndex = 0 To (nSlices - 1)
-                SetPosition(pFlatRotatorVertices2(nIndex1), CType((r * Math.Cos((nIndex * C_PI2) / nSlices)), Single), _
+                SetPosition(pFlatRotatorVertices(nVertexPos), CType((r * Math.Cos((nIndex * C_PI2) / nSlices)), Single), _
                     y, CType((r * Math.Sin((nIndex * C_PI2) / nSlices)), Single))
-                ' The copy at nIndex1 is the even one and nIndex1 + 1 the odd one. Normals stay
+                ' The copy at nVertexPos is the even one and nVertexPos + 1 the odd one. Normals stay
                 ' zero until ComputeNormals.
-                pFlatRotatorVertices2(nIndex1 + 1) = pFlatRotatorVertices2(nIndex1)
+                pFlatRotatorVertices(nVertexPos + 1) = pFlatRotatorVertices(nVertexPos)
 
-                nIndex1 += 2
+                nVertexPos += 2
             Next nIndex
 
         Next k
@@ -1019,40 +1019,40 @@ EXIT_FUNC:
             ' With bNoBottomPole = 1 the last bar has k = nVertexCount - 1 and nI wraps to 0.
             nI = (((k + 1) Mod nVertexCount))
             For nIndex = 0 To (nSlices - 1) 'each slice'
-                ' Each quad takes the odd copy at slice nIndex and the even copy at slice nIndex2,
+                ' Each quad takes the odd copy at slice nIndex and the even copy at slice nNextSlice,
                 ' while the neighbouring quad takes the other copy, so nothing is shared around
                 ' the axis. Along the profile, ring nI is shared by adjacent bars.
-                nIndex2 = (((nIndex + 1) Mod nSlices))
+                nNextSlice = (((nIndex + 1) Mod nSlices))
 
                 'register it'
-                SetIndexData(pIndices, nIndex3, _
+                SetIndexData(pIndices, nIndexPos, _
                     CType(((2 * nSlices * k) + ((2 * nIndex) + 1)), Short), _
-                    CType(((2 * nSlices * k) + (2 * nIndex2)), Short), _
-                    CType(((2 * nSlices * nI) + (2 * nIndex2)), Short), _
-                    CType(((2 * nSlices * nI) + (2 * nIndex2)), Short), _
+                    CType(((2 * nSlices * k) + (2 * nNextSlice)), Short), _
+                    CType(((2 * nSlices * nI) + (2 * nNextSlice)), Short), _
+                    CType(((2 * nSlices * nI) + (2 * nNextSlice)), Short), _
                         CType(((2 * nSlices * nI) + ((2 * nIndex) + 1)), Short), _
                         CType(((2 * nSlices * k) + ((2 * nIndex) + 1)), Short))
 
                 'increment the index
-                nIndex3 += 6
+                nIndexPos += 6
             Next
         Next
 
         Dim FlatRotatorMesh As Mesh
         If dev Is Nothing Then
-            ' nIndex3 is a multiple of 6, so nIndex3 / 3 is the exact face count. The vertex
+            ' nIndexPos is a multiple of 6, so nIndexPos / 3 is the exact face count. The vertex
             ' format matches the CustomVertex.PositionNormal layout.
-            FlatRotatorMesh = New Mesh(CType((nIndex3 / 3), Integer), nIndex1, _
+            FlatRotatorMesh = New Mesh(CType((nIndexPos / 3), Integer), nVertexPos, _
                 CType(0, MeshFlags), VertexFormats.Normal Or _
                 VertexFormats.Position, D3DDevice)
         Else
-            FlatRotatorMesh = New Mesh(CType((nIndex3 / 3), Integer), nIndex1, _
+            FlatRotatorMesh = New Mesh(CType((nIndexPos / 3), Integer), nVertexPos, _
                 CType(0, MeshFlags), VertexFormats.Normal Or _
                 VertexFormats.Position, dev)
         End If
 
         'set the vertex and index data'
-        FlatRotatorMesh.SetVertexBufferData(pFlatRotatorVertices2, LockFlags.None)
+        FlatRotatorMesh.SetVertexBufferData(pFlatRotatorVertices, LockFlags.None)
         FlatRotatorMesh.SetIndexBufferData(pIndices, LockFlags.None)
 
         ''compute the normal for the mesh'
@@ -1122,19 +1122,19 @@ EXIT_FUNC:
 
 
         'Create the needed arrays'
-        Dim pFlatRotatorVertices(nVertexCount * nSlices - 1) As CustomVertex.PositionNormal
+        Dim pRotatorVertices(nVertexCount * nSlices - 1) As CustomVertex.PositionNormal
         ' Indices are Short, so nVertexCount * nSlices must stay below 32768.
         Dim pIndices(((nVertexCount - 1) + bNoBottomPole) * nSlices * 6 - 1) As Short
 
         'compute and write in the vertices position'
-        Dim X, Y As Single, nIndex1, nIndex3 As Integer
+        Dim X, Y As Single, nIndexPos, nNextSlice As Integer
         nIndex = 0
         For j = 0 To (nVertexCount - 1) 'each point of the shape'
 
             X = pVertices(j).X
             Y = pVertices(j).Y
             For k = 0 To (nSlices - 1) 'each slice'
-                SetPosition(pFlatRotatorVertices(nIndex), CType((X * Math.Cos((k * C_PI2) / nSlices)), Single), _
+                SetPosition(pRotatorVertices(nIndex), CType((X * Math.Cos((k * C_PI2) / nSlices)), Single), _
                     Y, CType((X * Math.Sin((k * C_PI2) / nSlices)), Single))
                 nIndex += 1
             Next k
@@ -1147,36 +1147,36 @@ EXIT_FUNC:
 
             For k = 0 To (nSlices - 1) 'each slice'
                 ' The Mod joins the last slice to slice 0, so the seam shares its vertices.
-                nIndex3 = (((k + 1) Mod nSlices))
+                nNextSlice = (((k + 1) Mod nSlices))
 
                 'register it'
-                SetIndexData(pIndices, nIndex1, _
+                SetIndexData(pIndices, nIndexPos, _
                     CType(((nSlices * j) + k), Short), _
-                    CType(((nSlices * j) + nIndex3), Short), _
-                    CType(((nSlices * nI) + nIndex3), Short), _
-                    CType(((nSlices * nI) + nIndex3), Short), _
+                    CType(((nSlices * j) + nNextSlice), Short), _
+                    CType(((nSlices * nI) + nNextSlice), Short), _
+                    CType(((nSlices * nI) + nNextSlice), Short), _
                     CType(((nSlices * nI) + k), Short), _
                     CType(((nSlices * j) + k), Short))
 
                 'increment the index'
-                nIndex1 += 6
+                nIndexPos += 6
             Next k
         Next j
 
         'create the mesh'
         Dim RotatorMesh As Mesh
         If dev Is Nothing Then
-            RotatorMesh = New Mesh(CType((nIndex1 / 3), Integer), nIndex, _
+            RotatorMesh = New Mesh(CType((nIndexPos / 3), Integer), nIndex, _
                 CType(0, MeshFlags), VertexFormats.Normal Or _
                 VertexFormats.Position, D3DDevice)
         Else
-            RotatorMesh = New Mesh(CType((nIndex1 / 3), Integer), nIndex, _
+            RotatorMesh = New Mesh(CType((nIndexPos / 3), Integer), nIndex, _
                 CType(0, MeshFlags), VertexFormats.Normal Or _
                 VertexFormats.Position, dev)
         End If
 
         'set the vertex and index data'
-        RotatorMesh.SetVertexBufferData(pFlatRotatorVertices, LockFlags.None)
+        RotatorMesh.SetVertexBufferData(pRotatorVertices, LockFlags.None)
         RotatorMesh.SetIndexBufferData(pIndices, LockFlags.None)
 
         ''compute the normal for the mesh'
@@ -1309,8 +1309,8 @@ EXIT_FUNC:
         Next i
         'smoothing'
         Dim vTop() As Vector3 = SplineClosed(sPoints, nSlices)
-        Dim vBottom_Array() As Vector3 = New Vector3() {vBottom}
-        Return CreateCurvedColumn(dev, vTop, vBottom_Array, h)
+        Dim vBottomArray() As Vector3 = New Vector3() {vBottom}
+        Return CreateCurvedColumn(dev, vTop, vBottomArray, h)
 
     End Function
 
@@ -2091,7 +2091,7 @@ EXIT_FUNC:
         Public Velocity As Vector3
         Public Disabled As Boolean
         Public ShadowColor As Color
-        Public ShadowEnbale As Boolean
+        Public ShadowEnable As Boolean
         Public Meshes() As Mesh
         Public Materials() As Material
         Public Textures() As Texture
@@ -2441,7 +2441,7 @@ EXIT_FUNC:
                     LightVector = dev.Lights(LightIndex).Position
                 End If
 
-                If ShadowEnbale Then
+                If ShadowEnable Then
                     ' mShadow is computed only when shadows are on, and it is read only under the
                     ' same condition.
                     mShadow.Shadow(New Vector4(LightVector.X, LightVector.Y, LightVector.Z, nLightW), ShadowPlane)
@@ -2451,7 +2451,7 @@ EXIT_FUNC:
                     OldMaterial = dev.Material
 
                     ' The shadow is drawn before the mesh itself.
-                    If ShadowEnbale Then
+                    If ShadowEnable Then
                         'switch off all lights and draw the shadow in the ambient color
                         ReDim LightStates(dev.Lights.Count - 1)
                         For nLight = 0 To dev.Lights.Count - 1
