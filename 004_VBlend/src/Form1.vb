@@ -70,7 +70,7 @@ Public Class Form1
 
         'Blend用の値を用意する
         Dim g As GraphicsStream
-        g = imMesh.LockVertexBuffer(0)
+        g = imMesh.LockVertexBuffer(LockFlags.None)
 
         'バウンディングボックスを取得する
         ComputeBoundingBox(Mcyl, vmin, vmax)

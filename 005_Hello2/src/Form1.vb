@@ -40,7 +40,7 @@ Public Class Form1
         D3DDevice.Material = mtrl
 
         Dim mbmp As Image = New Bitmap(FileFind("hello.bmp"))
-        Dim mTexture As Texture = New Texture(D3DDevice, CType(mbmp, Bitmap), 0, Pool.Managed)
+        Dim mTexture As Texture = New Texture(D3DDevice, CType(mbmp, Bitmap), Usage.None, Pool.Managed)
 
         D3DDevice.SetTexture(0, mTexture)
         D3DDevice.SamplerState(0).AddressU = TextureAddress.Clamp

@@ -100,7 +100,7 @@ Public Class Form1
 
         Dim pv As GraphicsStream
         ' 頂点バッファをロック
-        pv = imMesh.LockVertexBuffer(0)
+        pv = imMesh.LockVertexBuffer(LockFlags.None)
 
         ' 各頂点について
         For i = 0 To MfVCount - 1

@@ -84,8 +84,8 @@ Public Class Form1
         Dim IndexArray As m3.GraphicsStream
 
         ' 中身接続用のスイッチ（栓）を作る。
-        VertexArray = imMesh.LockVertexBuffer(0)
-        IndexArray = imMesh.LockIndexBuffer(0)
+        VertexArray = imMesh.LockVertexBuffer(LockFlags.None)
+        IndexArray = imMesh.LockIndexBuffer(LockFlags.None)
 
         ' 四角形1面目を作る。
         WritePositionTexture(VertexArray, 1, 1, -1, 0.25, 0.25)

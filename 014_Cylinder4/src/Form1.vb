@@ -204,10 +204,10 @@ Public Class Form1
             0, CustomVertex.PositionNormalColored.Format, D3DDevice)
 
         '頂点配列の内容をメッシュの頂点バッファー全域にコピー
-        imMesh.SetVertexBufferData(objVertex, 0)
+        imMesh.SetVertexBufferData(objVertex, LockFlags.None)
 
         'インデックスの内容をメッシュのサブセット全域にコピー
-        imMesh.SetIndexBufferData(iIndex, 0)
+        imMesh.SetIndexBufferData(iIndex, LockFlags.None)
 
         '法線の計算
         imMesh.ComputeNormals()

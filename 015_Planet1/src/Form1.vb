@@ -26,7 +26,7 @@ Public Class Form1
 
         ' 透視図法を設定します。
         SetProjection(CSng(PictureBox1.ClientSize.Width / PictureBox1.ClientSize.Height), _
-            180 \ 9, 1, 1000)
+            20, 1, 1000)
 
         ' ライトを設定します。
         SetDirectionalLight(1, 1, 1, -1, -1, 1, 0)
@@ -119,7 +119,7 @@ Public Class Form1
         Dim moonAng As Single
         ' The bar runs 0 to 9 with LargeChange 1, so the tilt goes from 0 to 81 degrees in
         ' 9-degree steps, converted to radians. A value of 5 gives 45 degrees, about 0.785.
-        moonAng = (HScrollBar1.Value * 9) * (Math.PI / 180)
+        moonAng = (HScrollBar1.Value * 9) * C_DEG
 
         fmRoot.SetOrientationByRotation(1, 0, 0, -moonAng)
 

@@ -58,7 +58,7 @@ Public Class Form1
 			0, Microsoft.DirectX.Direct3D.VertexFormats.Position Or Microsoft.DirectX.Direct3D.VertexFormats.Normal _
 			Or Microsoft.DirectX.Direct3D.VertexFormats.Texture1, D3DDevice)
 		' テクスチャー座標を設定する
-		tex = msh.LockVertexBuffer(GetType(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), 0, 4)
+		tex = msh.LockVertexBuffer(GetType(Microsoft.DirectX.Direct3D.CustomVertex.PositionNormalTextured), Microsoft.DirectX.Direct3D.LockFlags.None, 4)
 		tex(0).Tu = 0 : tex(0).Tv = 0
 		tex(1).Tu = 1 : tex(1).Tv = 0
 		tex(2).Tu = 1 : tex(2).Tv = 1
@@ -92,9 +92,9 @@ Public Class Form1
 		Next i
 
 		' アニメーションコントローラを作成
-		AnimControl = New Microsoft.DirectX.Direct3D.AnimationController(8, 2, 2, 1)
+		AnimControl = New Microsoft.DirectX.Direct3D.AnimationController(nDisk, 2, 2, 1)
 		' アニメーションを登録する
-		For i = 1 To 8
+		For i = 1 To nDisk
 			' These names must match the ones given in CreateChild.
 			AnimControl.RegisterAnimationOutput(fmRoot("Disk" & i))
 		Next i
