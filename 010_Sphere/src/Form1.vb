@@ -16,7 +16,7 @@ Public Class Form1
         
         '0. Direct3D環境を初期化
         If InitD3d(Me.PictureBox1, _
-                   DeviceType.Hardware) = CType(0, DeviceType) Then
+                   DeviceType.Hardware) = 0 Then
             MsgBox("Direct3Dは使えません。")
             Exit Sub
         End If

@@ -36,9 +36,9 @@ Public Class Form1
         ' 物体の材質を設定する
         Mtrl.Diffuse = Color.Red
         ' Ambient equals diffuse, so the 0.2 ambient light shows unlit sides as dim red.
-        Mtrl.Ambient = CType(Mtrl, Direct3D.Material).Diffuse
+        Mtrl.Ambient = Mtrl.Diffuse
 
-        CType(D3DDevice, Direct3D.Device).Material = Mtrl
+        D3DDevice.Material = Mtrl
     End Sub
 
     Private Sub Create3DObject()
@@ -91,10 +91,9 @@ Public Class Form1
         ' 頂点バッファにデータをコピー
         vb.SetData(vPN, 0, 0)
         ' バッファをストリームソースに設定
-        Dim D3dev1 As Direct3D.Device = D3DDevice
-        D3dev1.SetStreamSource(0, vb, 0, Direct3D.CustomVertex.PositionNormal.StrideSize)
+        D3DDevice.SetStreamSource(0, vb, 0, Direct3D.CustomVertex.PositionNormal.StrideSize)
         ' 頂点フォーマットを設定
-        D3dev1.VertexFormat = Direct3D.VertexFormats.Position Or Direct3D.VertexFormats.Normal
+        D3DDevice.VertexFormat = Direct3D.VertexFormats.Position Or Direct3D.VertexFormats.Normal
 
     End Sub
 

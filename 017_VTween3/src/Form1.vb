@@ -94,12 +94,12 @@ Public Class Form1
         ' Both meshes come from Spring with the same ring and segment counts, so vertex i matches
         ' in both and only heights differ.
         For i = 0 To num_vertex - 1
-            s_vertex.Seek(CLng(offset * i), System.IO.SeekOrigin.Begin)
+            s_vertex.Seek(offset * i, System.IO.SeekOrigin.Begin)
             maxv = CType(s_vertex.Read(GetType(Vector3)), Vector3)
             minv = CType(s_vertex.Read(GetType(Vector3)), Vector3)
             ' Skip the first 24 bytes (position and normal of the longer spring) and overwrite the
             ' index-1 pair with the shorter spring's position, then normal.
-            f_vertex.Seek(CLng(space * i + 4 * 6), System.IO.SeekOrigin.Begin)
+            f_vertex.Seek(space * i + 4 * 6, System.IO.SeekOrigin.Begin)
             f_vertex.Write(maxv)
             f_vertex.Write(minv)
         Next i
@@ -132,7 +132,7 @@ Public Class Form1
 
     ' メッセージを表示する
     Private Sub ShowMessage(ByVal msg As String)
-        Dim ln As String, k As Integer, y As Integer
+        Dim k As Integer, y As Integer
         Dim font As New Microsoft.DirectX.Direct3D.Font(D3DDevice, Me.Font)
         Do
             ' "|" separates lines, each drawn 12 pixels below the previous one.

@@ -121,7 +121,6 @@ Public Class Form1
         'ノズルの奥(発光)
         pts = New Single() {1, -9, 0, 0, -9, 0}
 
-        dtypMesh = CreateRotator(D3DDevice, 16, pts)
         i = m_3D.AddMesh(CreateRotator(D3DDevice, 16, pts), "")
         With m_3D
             .Materials(i).Diffuse = CColor(1, 1, 0, 1)

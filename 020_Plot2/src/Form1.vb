@@ -141,7 +141,7 @@ Public Class Form1
 
     '文字列を描画するプロシージャ
     Private Sub ShowMessage(ByVal msg As String)
-        Dim f As New Microsoft.DirectX.Direct3D.Font(VbD3d9.D3DDevice, CType(Me.Font, System.Drawing.Font))
+        Dim f As New Microsoft.DirectX.Direct3D.Font(VbD3d9.D3DDevice, Me.Font)
         Dim v, h As Integer
 
         Do
