@@ -6,7 +6,6 @@ Public Class Form1
     Dim imMesh As Mesh
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-        ' A-1
         If InitD3D(PictureBox1, DeviceType.Hardware) = 0 Then
             MsgBox("Direct3Dは使えません。")
             Exit Sub
@@ -85,15 +84,14 @@ Public Class Form1
         imMesh = sphere.Clone(0, vt, D3DDevice)
 
         ' テクスチャ座標を設定する
-        ' A-2
         Dim i As Long
         Dim vx, vy, vz As Single
         Dim tu, tv, ts As Single
         Dim VMax, VMin As Vector3
 
-        Dim MfVCount As Integer, MNBytesPerVertex As Integer
-        MfVCount = imMesh.NumberVertices
-        MNBytesPerVertex = imMesh.NumberBytesPerVertex
+        Dim VertexCount As Integer, BytesPerVertex As Integer
+        VertexCount = imMesh.NumberVertices
+        BytesPerVertex = imMesh.NumberBytesPerVertex
 
         ' 境界ボックスを計算(テクスチャ座標のスケーリングに使う)
         Call ComputeBoundingBox(imMesh, VMin, VMax)
@@ -103,8 +101,8 @@ Public Class Form1
         pv = imMesh.LockVertexBuffer(LockFlags.None)
 
         ' 各頂点について
-        For i = 0 To MfVCount - 1
-            pv.Seek(i * MNBytesPerVertex, System.IO.SeekOrigin.Begin)
+        For i = 0 To VertexCount - 1
+            pv.Seek(i * BytesPerVertex, System.IO.SeekOrigin.Begin)
 
             ' 元の座標値
             vx = pv.Read(vx.GetType())
@@ -119,7 +117,7 @@ Public Class Form1
             ts = (vz - VMin.Z) / (VMax.Z - VMin.Z)
 
             ' テクスチャ座標を設定
-            pv.Seek(24 + i * MNBytesPerVertex, System.IO.SeekOrigin.Begin)
+            pv.Seek(24 + i * BytesPerVertex, System.IO.SeekOrigin.Begin)
             ' Offset 24 is the TextureCoordinate element of vt, so these three floats overwrite
             ' only tu, tv, ts.
             pv.Write(tu)
@@ -154,7 +152,6 @@ Public Class Form1
         ClearScene()
         D3DDevice.BeginScene()
 
-        ' A-3(1 コストだけ)
         imMesh.DrawSubset(0)
         Call ShowMessage("ボリュームテクスチャを含む頂点型を作成し|球体を色分けして描いています。")
 
@@ -166,25 +163,25 @@ Public Class Form1
         ' フォントの作成
         Dim oFont As New Direct3D.Font(D3DDevice, Me.Font)
         ' メッセージ文字列の文字位置(垂直)
-        Dim firstArg As Integer
+        Dim pos As Integer
         Dim oY As Integer
         ' 文字列に｜が無くなるまで1行ずつ描画
         Do
-            ' InStr is 1-based, so firstArg - 1 characters precede the bar and Substring(firstArg)
+            ' InStr is 1-based, so pos - 1 characters precede the bar and Substring(pos)
             ' starts just after it.
-            firstArg = InStr(msg, "|")
+            pos = InStr(msg, "|")
             ' "|" がなくなったら最後の行を描画して終了
-            If firstArg = 0 Then
+            If pos = 0 Then
                 oFont.DrawText(Nothing, msg, 0, oY, Color.White)
                 Exit Do
             Else
                 '|がある位置までを1行とする
                 oFont.DrawText(Nothing, _
-                msg.Substring(0, firstArg - 1), 0, oY, Color.White)
+                msg.Substring(0, pos - 1), 0, oY, Color.White)
             End If
 
             ' 次行以降の描画
-            msg = msg.Substring(firstArg, msg.Length - firstArg)
+            msg = msg.Substring(pos, msg.Length - pos)
             ' 行数を1つカウントアップ
             oY += 12
         Loop
