@@ -121,19 +121,19 @@ Public Class Form1
     Private Sub ShowMessage(ByVal msg As String)
         ' A font is built and disposed on every call, so once per timer tick.
         Dim tFont As New Direct3D.Font(D3DDevice, Me.Font)
-        Dim I1 As Integer, I2 As Integer
+        Dim pos As Integer, y As Integer
         
         While True
-            ' InStr counts from 1, so Substring(0, I1-1) is the text before the bar and
-            ' Substring(I1) skips the bar itself.
-            I1 = InStr(msg, "|")
-            If I1 = 0 Then
-                tFont.DrawText(Nothing, msg, 0, I2, Color.White)
+            ' InStr counts from 1, so Substring(0, pos-1) is the text before the bar and
+            ' Substring(pos) skips the bar itself.
+            pos = InStr(msg, "|")
+            If pos = 0 Then
+                tFont.DrawText(Nothing, msg, 0, y, Color.White)
                 Exit While
             Else
-                tFont.DrawText(Nothing, msg.Substring(0, I1-1), 0, I2, Color.White)
-                msg = msg.Substring(I1)
-                I2 += 12
+                tFont.DrawText(Nothing, msg.Substring(0, pos-1), 0, y, Color.White)
+                msg = msg.Substring(pos)
+                y += 12
             End If
         End While
         tFont.Dispose()

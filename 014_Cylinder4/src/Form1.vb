@@ -221,13 +221,13 @@ Public Class Form1
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Timer1.Tick
 
         '行列の初期化
-        Dim Matrix As New Microsoft.DirectX.Matrix
+        Dim matWorld As New Microsoft.DirectX.Matrix
 
         'モデリング行列の設定
-        Matrix = Microsoft.DirectX.Matrix.RotationY(CSng(Microsoft.VisualBasic.DateAndTime.Timer))
+        matWorld = Microsoft.DirectX.Matrix.RotationY(CSng(Microsoft.VisualBasic.DateAndTime.Timer))
         ' Timer gives seconds since midnight, so the cylinder turns one radian per second and
         ' jumps back to zero at midnight.
-        D3DDevice.Transform.World = Matrix
+        D3DDevice.Transform.World = matWorld
 
         '3Dオブジェクトを表示
         RenderObject()

@@ -51,35 +51,35 @@ Public Class Form1
     ' オブジェクトを作成します。
     Private Sub Create3DObject()
         ' ルート フレームに太陽を用意します。
-        Dim sun As Mesh
+        Dim sphere As Mesh
         ' A second click builds the system again on a new root, not beside the first one.
         fmRoot = New SimpleFrame
-        sun = Mesh.Sphere(D3DDevice, 2, 24, 12)
-        fmRoot.AddMesh(sun, Color.Yellow, "")
+        sphere = Mesh.Sphere(D3DDevice, 2, 24, 12)
+        fmRoot.AddMesh(sphere, Color.Yellow, "")
 
         '水星
         Dim mer As SimpleFrame
         mer = fmRoot.CreateChild("")
         mer.SetRotation(0, 1, 0, 4.15)
-        sun = Mesh.Sphere(D3DDevice, 0.244, 12, 6)
-        TranslateMesh(sun, 3.87, 0, 0)
-        mer.AddMesh(sun, Color.Yellow, "")
+        sphere = Mesh.Sphere(D3DDevice, 0.244, 12, 6)
+        TranslateMesh(sphere, 3.87, 0, 0)
+        mer.AddMesh(sphere, Color.Yellow, "")
 
         '金星
         Dim ven As SimpleFrame
         ven = fmRoot.CreateChild("")
         ven.SetRotation(0, 1, 0, 1.6252781)
-        sun = Mesh.Sphere(D3DDevice, 0.6052, 24, 12)
-        TranslateMesh(sun, 7.23, 0, 0)
-        ven.AddMesh(sun, Color.Lime, "")
+        sphere = Mesh.Sphere(D3DDevice, 0.6052, 24, 12)
+        TranslateMesh(sphere, 7.23, 0, 0)
+        ven.AddMesh(sphere, Color.Lime, "")
 
         '地球
         Dim ear As SimpleFrame
         ear = fmRoot.CreateChild("")
         ear.SetRotation(0, 1, 0, 1)
-        sun = Mesh.Sphere(D3DDevice, 0.6378, 24, 12)
-        TranslateMesh(sun, 10, 0, 0)
-        ear.AddMesh(sun, Color.LightBlue, "")
+        sphere = Mesh.Sphere(D3DDevice, 0.6378, 24, 12)
+        TranslateMesh(sphere, 10, 0, 0)
+        ear.AddMesh(sphere, Color.LightBlue, "")
 
 
 
@@ -92,9 +92,9 @@ Public Class Form1
         Dim moon As SimpleFrame
         moon = gc.CreateChild("")
         moon.SetRotation(0.5, 1, 0, 13.525926)
-        sun = Mesh.Sphere(D3DDevice, 0.1738, 12, 6)
-        TranslateMesh(sun, 0, 0, 0.8)
-        moon.AddMesh(sun, Color.Orange, "")
+        sphere = Mesh.Sphere(D3DDevice, 0.1738, 12, 6)
+        TranslateMesh(sphere, 0, 0, 0.8)
+        moon.AddMesh(sphere, Color.Orange, "")
 
 
     End Sub
@@ -116,12 +116,12 @@ Public Class Form1
 
         ' オブジェクトを描画します。
 
-        Dim moonAng As Single
+        Dim tilt As Single
         ' The bar runs 0 to 9 with LargeChange 1, so the tilt goes from 0 to 81 degrees in
         ' 9-degree steps, converted to radians. A value of 5 gives 45 degrees, about 0.785.
-        moonAng = (HScrollBar1.Value * 9) * C_DEG
+        tilt = (HScrollBar1.Value * 9) * C_DEG
 
-        fmRoot.SetOrientationByRotation(1, 0, 0, -moonAng)
+        fmRoot.SetOrientationByRotation(1, 0, 0, -tilt)
 
         ' Timer counts seconds since midnight, so this value falls back to zero at midnight.
         ' Dividing by 3 and negating scales it and reverses its sign.
@@ -141,7 +141,7 @@ Public Class Form1
     Private Sub ShowMessage(ByVal msg As String)
         Dim txt As Microsoft.DirectX.Direct3D.Font
         Dim i As Integer
-        Dim x As Integer
+        Dim y As Integer
 
         ' Font オブジェクトを作成します。
         txt = New Microsoft.DirectX.Direct3D.Font(D3DDevice, Me.Font)
@@ -152,18 +152,18 @@ Again:
         i = InStr(msg, "|")
         If (i = 0) Then
             txt.DrawText(Nothing, msg, _
-                0, x, System.Drawing.Color.White)
+                0, y, System.Drawing.Color.White)
         Else
             ' InStr is 1-based, so a bar at i leaves i-1 characters before it, and Substring(i)
             ' drops the bar. Each piece is drawn 12 pixels lower than the last.
             txt.DrawText(Nothing, msg.Substring(0, i - 1), _
-                0, x, System.Drawing.Color.White)
+                0, y, System.Drawing.Color.White)
 
             ' 残りの部分を取得します。
             msg = msg.Substring(i)
 
             ' 表示する位置を設定します。
-            x += 12
+            y += 12
 
             GoTo Again
         End If

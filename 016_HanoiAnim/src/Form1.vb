@@ -287,18 +287,18 @@ Public Class Form1
 		Dim f As New Microsoft.DirectX.Direct3D.Font(D3DDevice, _
 			New System.Drawing.Font("ＭＳ ゴシック", 20, System.Drawing.FontStyle.Regular, _
 			System.Drawing.GraphicsUnit.Pixel, 128))
-		Dim i, j As Integer
+		Dim y, pos As Integer
 
 		' 改行を含む場合がある
 		Do
-			j = InStr(msg, "|")
-			If j = 0 Then
-				f.DrawText(Nothing, msg, 0, i, Color.White)
+			pos = InStr(msg, "|")
+			If pos = 0 Then
+				f.DrawText(Nothing, msg, 0, y, Color.White)
 				Exit Do
 			End If
-			f.DrawText(Nothing, msg.Substring(0, j - 1), 0, i, Color.White)
-			msg = msg.Substring(j)
-			i += 25
+			f.DrawText(Nothing, msg.Substring(0, pos - 1), 0, y, Color.White)
+			msg = msg.Substring(pos)
+			y += 25
 		Loop
 		f.Dispose()
 

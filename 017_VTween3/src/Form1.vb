@@ -57,8 +57,8 @@ Public Class Form1
         Dim i As Integer
         Dim f_mesh As Mesh, s_mesh As Mesh
         Dim f_vertex As GraphicsStream, s_vertex As GraphicsStream
-        Dim maxv As Vector3, minv As Vector3
-        Dim num_vertex As Integer, space As Integer, offset As Integer
+        Dim s_position As Vector3, s_normal As Vector3
+        Dim num_vertex As Integer, f_stride As Integer, s_stride As Integer
 
         ' 進捗状況表示用フォームを表示する
         With Form2
@@ -89,19 +89,19 @@ Public Class Form1
         f_vertex = imMesh.LockVertexBuffer(LockFlags.None)
         s_vertex = s_mesh.LockVertexBuffer(LockFlags.None)
         num_vertex = imMesh.NumberVertices
-        space = imMesh.NumberBytesPerVertex
-        offset = s_mesh.NumberBytesPerVertex
+        f_stride = imMesh.NumberBytesPerVertex
+        s_stride = s_mesh.NumberBytesPerVertex
         ' Both meshes come from Spring with the same ring and segment counts, so vertex i matches
         ' in both and only heights differ.
         For i = 0 To num_vertex - 1
-            s_vertex.Seek(offset * i, System.IO.SeekOrigin.Begin)
-            maxv = CType(s_vertex.Read(GetType(Vector3)), Vector3)
-            minv = CType(s_vertex.Read(GetType(Vector3)), Vector3)
+            s_vertex.Seek(s_stride * i, System.IO.SeekOrigin.Begin)
+            s_position = CType(s_vertex.Read(GetType(Vector3)), Vector3)
+            s_normal = CType(s_vertex.Read(GetType(Vector3)), Vector3)
             ' Skip the first 24 bytes (position and normal of the longer spring) and overwrite the
             ' index-1 pair with the shorter spring's position, then normal.
-            f_vertex.Seek(space * i + 4 * 6, System.IO.SeekOrigin.Begin)
-            f_vertex.Write(maxv)
-            f_vertex.Write(minv)
+            f_vertex.Seek(f_stride * i + 4 * 6, System.IO.SeekOrigin.Begin)
+            f_vertex.Write(s_position)
+            f_vertex.Write(s_normal)
         Next i
         s_mesh.UnlockVertexBuffer()
         imMesh.UnlockVertexBuffer()

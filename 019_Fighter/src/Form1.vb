@@ -242,20 +242,20 @@ Public Class Form1
     Private Sub ShowMessage(ByVal msg As String)
         Dim fnt As Microsoft.DirectX.Direct3D.Font
         fnt = New Microsoft.DirectX.Direct3D.Font(D3DDevice, Me.Font)
-        Dim psoi As Integer
+        Dim pos As Integer
         Dim y As Integer
 
         Do
-            psoi = InStr(msg, "|")
-            If psoi = 0 Then
+            pos = InStr(msg, "|")
+            If pos = 0 Then
                 fnt.DrawText(Nothing, msg, 0, y, Color.White)
                 Exit Do
             End If
 
-            ' InStr counts from 1, so psoi - 1 characters is the text before the bar, and
-            ' Substring(psoi) is the text after it.
-            fnt.DrawText(Nothing, msg.Substring(0, psoi - 1), 0, y, Color.White)
-            msg = msg.Substring(psoi)
+            ' InStr counts from 1, so pos - 1 characters is the text before the bar, and
+            ' Substring(pos) is the text after it.
+            fnt.DrawText(Nothing, msg.Substring(0, pos - 1), 0, y, Color.White)
+            msg = msg.Substring(pos)
             y += 12
         Loop
 

@@ -142,21 +142,21 @@ Public Class Form1
     '文字列を描画するプロシージャ
     Private Sub ShowMessage(ByVal msg As String)
         Dim f As New Microsoft.DirectX.Direct3D.Font(VbD3d9.D3DDevice, Me.Font)
-        Dim v, h As Integer
+        Dim pos, y As Integer
 
         Do
-            v = InStr(msg, "|")
-            If v = 0 Then
+            pos = InStr(msg, "|")
+            If pos = 0 Then
                 'バーが含まれない場合は、最後の行を表示
-                f.DrawText(Nothing, msg, 0, h, Color.White)
+                f.DrawText(Nothing, msg, 0, y, Color.White)
                 Exit Do
             Else
                 'バーの前までを表示
-                f.DrawText(Nothing, msg.Substring(0, v - 1), 0, h, Color.White)
+                f.DrawText(Nothing, msg.Substring(0, pos - 1), 0, y, Color.White)
             End If
-            ' InStr is 1-based, so Substring(v) drops the bar itself.
-            msg = msg.Substring(v)
-            h += 12
+            ' InStr is 1-based, so Substring(pos) drops the bar itself.
+            msg = msg.Substring(pos)
+            y += 12
         Loop
 
         f.Dispose()
