@@ -129,17 +129,17 @@ Public Class Form1
     Private Sub ShowMessage(ByVal msg As String)
 
         Dim MFo As Microsoft.DirectX.Direct3D.Font = New Microsoft.DirectX.Direct3D.Font(D3DDevice, Font)
-        Dim cr As Integer
+        Dim y As Integer
 
         Do
             Dim i As Integer = InStr(msg, "|")
             If i = 0 Then
-                MFo.DrawText(Nothing, msg, 0, cr, Color.White)
+                MFo.DrawText(Nothing, msg, 0, y, Color.White)
                 Exit Do
             End If
-            MFo.DrawText(Nothing, msg.Substring(0, i - 1), 0, cr, Color.White)
+            MFo.DrawText(Nothing, msg.Substring(0, i - 1), 0, y, Color.White)
             msg = msg.Substring(i)
-            cr = cr + 12
+            y = y + 12
         Loop
 
         MFo.Dispose()
